@@ -1,0 +1,12 @@
+Public Class CheckJob
+
+    Sub AddJob()
+
+    End Sub
+
+
+    Sub Go()
+
+    End Sub
+
+End Class
