@@ -112,4 +112,15 @@ Public Class AtlasDataPackage
         Return bytes
     End Function
 
+    Public Enum eSpecialTypes As Byte
+        eAtlasServerMessage = 0
+        eProxyMessage = 255
+    End Enum
+
+    Public Enum eProxyMessageType As Byte
+        eProxyConnected
+        eProxyConnectFailed
+        eProxyDisconnected
+    End Enum
+
 End Class

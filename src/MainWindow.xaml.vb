@@ -68,7 +68,7 @@ Class MainWindow
     ''' </summary>
     Dim mNumCompletesRemaining As Integer = 1 ' on launch we expect one complete
 
-    Delegate Sub delSetStatus(ByVal aSock As CheckSocket)
+    Friend Delegate Sub delSetStatus(ByVal aSock As CheckSocket)
 
     Sub New()
 
@@ -624,7 +624,7 @@ Class MainWindow
 
     End Sub
     Private Sub VersionInfo(ByVal aEXEPath As String)
-        Dim i As FileVersionInfo = Diagnostics.FileVersionInfo.GetVersionInfo(aEXEPath)
+        Dim i As FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(aEXEPath)
         Dim aFullVersion As String = i.ProductVersion
     End Sub
     Private Function LauncherVersion() As ProgramVersion
