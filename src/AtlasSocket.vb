@@ -291,7 +291,6 @@ Friend MustInherit Partial Class AtlasSocket
                 Case AtlasServerDataPackage.eAtlasServerMessage.PingRequest
                     SendPingReply(dp)
                     Return
-                Case AtlasServerDataPackage.eAtlasServerMessage.PingReply
                 Case AtlasServerDataPackage.eAtlasServerMessage.Redirect
                 Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusRequest
                 Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusReply
