@@ -113,6 +113,18 @@ Class MainWindow
     ''' Both endpoints are tried at once. The first one to answer is used for every later socket.
     ''' </summary>
     Private Sub DoPingTest()
+        ' An optional Server.dat beside the launcher, holding host:port, replaces both endpoints
+        ' and the fallback.
+        Dim ServerPath = My.Application.Info.DirectoryPath & "\Server.dat"
+        If File.Exists(ServerPath) Then
+            Dim aServer = My.Computer.FileSystem.ReadAllText(ServerPath).Trim.Split(":")
+            MainIP1 = aServer(0)
+            MainIP2 = aServer(0)
+            mUseMainIP = aServer(0)
+            MainPort1 = CInt(aServer(1))
+            MainPort2 = MainPort1
+            mUseMainPort = MainPort1
+        End If
         Dim P1 = New PingTest
         Dim P2 = New PingTest
 
