@@ -206,7 +206,7 @@ Class MainWindow
             Dim aMax As New ProgramVersion
             Dim aSock As New CheckSocket
             AddHandler aSock.Complete, AddressOf LauncherUpdateComplete
-            AddHandler aSock.StatusChanged, AddressOf SetStatus
+            mSingleSock = aSock
 
             Dim aLaunchVersion = LauncherVersion()
 
@@ -276,6 +276,7 @@ Class MainWindow
             Exit Sub
         End If
         If IsLauncher() Then
+            UpdateBuildList()
         End If
         Me.Opacity = 1
 
