@@ -109,7 +109,7 @@ Friend MustInherit Partial Class AtlasSocket
 
             mBufferOffset += amount
             mBytesReceived += amount
-            AllSocketBytesIn += amount
+            Interlocked.Add(AllSocketBytesIn, amount)
 
             If mBufferOffset = mDesiredReadAmount Then
                 ' got a whole piece
@@ -293,7 +293,9 @@ Friend MustInherit Partial Class AtlasSocket
                     Return
                 Case AtlasServerDataPackage.eAtlasServerMessage.Redirect
                 Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusRequest
+                    ServerDataPackageIn(mServerDP)
                 Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusReply
+                    ServerDataPackageIn(mServerDP)
 
                 Case Else
                     ServerDataPackageIn(mServerDP)
@@ -345,7 +347,7 @@ Friend MustInherit Partial Class AtlasSocket
                         If dp.data IsNot Nothing AndAlso dp.data.Length > 0 Then
                             bw.Write(dp.data)
                             mBytesSent = CInt(mBytesSent + dp.data.Length)
-                            AllSocketBytesOut += dp.data.Length
+                            Interlocked.Add(AllSocketBytesOut, dp.data.Length)
                         End If
                         mSentPackageCount += 1
                     Next
@@ -382,7 +384,7 @@ Friend MustInherit Partial Class AtlasSocket
                     End If
                     mSentPackageCount += 1
                     mBytesSent = CInt(mBytesSent + ms.Length)
-                    AllSocketBytesOut += ms.Length
+                    Interlocked.Add(AllSocketBytesOut, ms.Length)
 
                     Me.AddToSendQueue(ms.ToArray())
                 End Using
@@ -397,22 +399,24 @@ Friend MustInherit Partial Class AtlasSocket
         If data.Length > maxSize Then
             ' break up into small packets
             Dim origSize As Integer = data.Length, diffSize As Integer = 0
-            Using ms As New MemoryStream()
-                While origSize > 0
-                    ms.SetLength(0)
-                    ms.Position = 0
-                    If origSize > maxSize Then
-                        ms.Write(data, diffSize, maxSize)
-                        origSize -= maxSize
-                        diffSize += maxSize
-                    Else
-                        ms.Write(data, diffSize, origSize)
-                        origSize = 0
-                    End If
+            SyncLock mSendSync
+                Using ms As New MemoryStream()
+                    While origSize > 0
+                        ms.SetLength(0)
+                        ms.Position = 0
+                        If origSize > maxSize Then
+                            ms.Write(data, diffSize, maxSize)
+                            origSize -= maxSize
+                            diffSize += maxSize
+                        Else
+                            ms.Write(data, diffSize, origSize)
+                            origSize = 0
+                        End If
 
-                    AddToSendQueue(ms.ToArray())
-                End While
-            End Using
+                        AddToSendQueue(ms.ToArray())
+                    End While
+                End Using
+            End SyncLock
         Else
             SyncLock mSendSync
                 If Not mSendIsOut Then

@@ -63,7 +63,68 @@ Public Class ServerTests
             Received = dp
             MyBase.DataPackageIn(dp)
         End Sub
+
+        Public ReadOnly ServerMessages As New Concurrent.BlockingCollection(Of AtlasServerDataPackage.eAtlasServerMessage)
+
+        Protected Overrides Sub ServerDataPackageIn(dp As AtlasServerDataPackage)
+            ServerMessages.Add(dp.ServerMessageType)
+            MyBase.ServerDataPackageIn(dp)
+        End Sub
+
+        Public Sub Send(dp As AtlasDataPackage)
+            SendData(dp)
+        End Sub
     End Class
+
+    ''' <summary>
+    ''' A RecordingCheckSocket connected to a plain listener that stands for the peer, with the
+    ''' socket's ping already read off.
+    ''' </summary>
+    Private Shared Function ConnectToPeer(ByRef peer As IO.BinaryReader) As RecordingCheckSocket
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim sock As New RecordingCheckSocket
+        sock.Go(ProgramID, New ProgramVersion, New ProgramVersion, False, True, "127.0.0.1", CType(listener.LocalEndpoint, Net.IPEndPoint).Port, "program data")
+        Dim client = listener.AcceptTcpClient()
+        listener.Stop()
+        client.ReceiveTimeout = 10000
+        peer = New IO.BinaryReader(client.GetStream())
+        Assert.Equal({CByte(0), CByte(0), CByte(0), CByte(0)}, peer.ReadBytes(4))
+        Return sock
+    End Function
+
+    <Fact>
+    Public Sub ServerStatusMessagesReachTheHandler()
+        Dim peer As IO.BinaryReader = Nothing
+        Dim sock = ConnectToPeer(peer)
+        Dim message As AtlasServerDataPackage.eAtlasServerMessage
+        For Each sent In {AtlasServerDataPackage.eAtlasServerMessage.ServerStatusRequest, AtlasServerDataPackage.eAtlasServerMessage.ServerStatusReply}
+            peer.BaseStream.Write({CByte(0), CByte(sent), CByte(0), CByte(0)}, 0, 4)
+            Assert.True(sock.ServerMessages.TryTake(message, 10000))
+            Assert.Equal(sent, message)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LargeSendsFromTwoThreadsArriveWhole()
+        Dim peer As IO.BinaryReader = Nothing
+        Dim sock = ConnectToPeer(peer)
+        Dim start As New Threading.Barrier(2)
+        For Each fill In {CByte(1), CByte(2)}
+            Call New Threading.Thread(Sub()
+                                          start.SignalAndWait()
+                                          For i = 1 To 20
+                                              sock.Send(New AtlasDataPackage(1, fill) With {.data = Enumerable.Repeat(fill, 60000).ToArray()})
+                                          Next
+                                      End Sub).Start()
+        Next
+        For i = 1 To 40
+            Assert.Equal(1, peer.ReadByte())
+            Dim fill = peer.ReadByte()
+            Assert.Equal(60000, peer.ReadUInt16())
+            Assert.True(peer.ReadBytes(60000).All(Function(b) b = fill))
+        Next
+    End Sub
 
     Private Function RunCheck(maxVersion As ProgramVersion) As RecordingCheckSocket
         Dim sock As New RecordingCheckSocket
