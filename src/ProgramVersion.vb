@@ -27,7 +27,7 @@ Public Class ProgramVersion
     ''' </summary>
     Public Sub New(aFilePath As String)
         Dim fvI As FileVersionInfo = FileVersionInfo.GetVersionInfo(aFilePath)
-        Dim full As String = fvI.FileVersion
+        Dim full As String = If(fvI.FileVersion, "")
         Dim vers() As String = full.Split(New Char() {CChar(".")})
         If vers.Count = 4 Then
             Try

@@ -42,6 +42,13 @@ Public Class ProgramVersionTests
     Public Sub IsVersion0OnlyWhenEveryPartIsZero()
         Assert.True(New ProgramVersion().IsVersion0())
         Assert.False(New ProgramVersion(0, 0, 0, 1).IsVersion0())
+        ' A file with no version resource has no file version at all.
+        Dim noVersion = IO.Path.GetTempFileName()
+        Try
+            Assert.True(New ProgramVersion(noVersion).IsVersion0())
+        Finally
+            IO.File.Delete(noVersion)
+        End Try
     End Sub
 
 End Class
