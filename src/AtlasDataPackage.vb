@@ -62,7 +62,7 @@ Public Class AtlasDataPackage
                     size = bufferreader.ReadInt32()
                 End If
                 If size > 0 Then
-                    data = bufferreader.ReadBytes(size)
+                    data = bufferreader.ReadBytes(CInt(Math.Min(size, databuffer.Length - databuffer.Position)))
                 End If
             End Using
         End Using

@@ -86,6 +86,7 @@ Friend MustInherit Class BasicAtlasSocket
         RemoveHandler e.Completed, AddressOf conArgs_Completed
         Try
             If e.SocketError <> SocketError.Success Then
+                DirectCast(e.UserToken, Socket).Close()
                 ConnectStatusChanged(ConnectedStatus.ConnectFailed, e.SocketError.ToString())
                 RaiseEvent ConnectedStatusChanged(ConnectedStatus.ConnectFailed, e.SocketError.ToString())
                 Return

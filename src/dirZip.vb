@@ -41,11 +41,11 @@ Friend Class dirZip
 
         'Decompress file content
         bytes = New Byte(3) {}
-        zipStream.Read(bytes, 0, 4)
+        Call New BinaryReader(zipStream).ReadBytes(4).CopyTo(bytes, 0)
         nLength = BitConverter.ToInt32(bytes, 0)
 
         bytes = New Byte(nLength - 1) {}
-        zipStream.Read(bytes, 0, bytes.Length)
+        Call New BinaryReader(zipStream).ReadBytes(nLength).CopyTo(bytes, 0)
 
         Dim sFileName As String = Path.Combine(sDir, sRelativePath)
         If Not IsInsideDirectory(sDir, sFileName) Then
