@@ -187,17 +187,17 @@ Class CheckSocket
                     Else
                         Logger.AddLog("Data In " & dp.data.Length)
                     End If
+                    mStatus = eStatus.eUnzipping
+                    Try
+                        RaiseEvent StatusChanged(Me)
+                    Catch ex As Exception
+
+                    End Try
                     Dim dpR As New DPRunner(dp, Me)
                     mGotData = True
                     Disconnect()
             End Select
         End If
-        mStatus = eStatus.eUnzipping
-        Try
-            RaiseEvent StatusChanged(Me)
-        Catch ex As Exception
-
-        End Try
     End Sub
 
     Public Shared mShuttingDown As Boolean = False
@@ -270,9 +270,10 @@ Class CheckSocket
                                     End If
                                     dirZip.DecompressToDirectory(compressed, binRoot & "\" & objDirName)
                                 Catch ex As Exception
+                                    Logger.AddLog("Err eUpdate " & ex.ToString)
                                     Try
                                         If Directory.Exists(binRoot & "\" & objDirName) Then
-                                            Directory.Delete(binRoot & "\" & objDirName)
+                                            Directory.Delete(binRoot & "\" & objDirName, True)
                                         End If
                                     Catch ex2 As Exception
 
@@ -317,7 +318,7 @@ Class CheckSocket
                                 Logger.AddLog("Err eV2 " & ex.ToString)
                                 Try
                                     If Directory.Exists(binRoot & "\" & objDirName) Then
-                                        Directory.Delete(binRoot & "\" & objDirName)
+                                        Directory.Delete(binRoot & "\" & objDirName, True)
                                     End If
                                 Catch ex2 As Exception
 
