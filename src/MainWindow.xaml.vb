@@ -56,8 +56,8 @@ Class MainWindow
     Dim mUseMainPort = 80
     Dim mPingSync As New Object
     ''' <summary>
-    ''' Timeout keeps waiting while now is before this time. Each status change from mSingleSock
-    ''' moves it 10 seconds ahead.
+    ''' Timeout keeps waiting while now is before this time. Each status change of mSingleSock or
+    ''' a build socket moves it 10 seconds ahead.
     ''' </summary>
     Dim mTimeoutSinceLastDP As DateTime = DateTime.Now
 
@@ -100,10 +100,11 @@ Class MainWindow
         Me.SizeToContent = SizeToContent.Height
 
         Dim aName = Path.GetFileName(Reflection.Assembly.GetEntryAssembly.Location)
-        ' A copy whose file name starts with "uu" only replaces the launcher in the parent folder.
-        ' It does no update check.
+        ' A copy whose file name starts with "uu" only replaces the launcher in the parent folder,
+        ' then closes, whether or not that worked. It does no update check.
         If aName.StartsWith("uu") Then
             ReplaceOldLauncher()
+            DoShutdown()
             Exit Sub
         End If
         DoPingTest()
@@ -370,7 +371,7 @@ Class MainWindow
     End Sub
     Private Sub MultiUpdateComplete(ByVal Sender As CheckSocket, ByVal CloseNow As Boolean)
         RemoveHandler Sender.Complete, AddressOf MultiUpdateComplete
-        mNumCompletesRemaining -= 1
+        Interlocked.Decrement(mNumCompletesRemaining)
 
         ' The second completion decides between launching and asking the user.
         If mNumCompletesRemaining = 0 Then
@@ -772,6 +773,7 @@ Class MainWindow
     ''' one progress row, which is removed and unhooked on completion.
     ''' </summary>
     Private Sub SetStatus(ByVal aSock As CheckSocket)
+        mTimeoutSinceLastDP = DateTime.Now.AddSeconds(10)
         If Not Me.Dispatcher.CheckAccess Then
             Me.Dispatcher.BeginInvoke(New delSetStatus(AddressOf SetStatus), aSock)
             Exit Sub
