@@ -292,9 +292,7 @@ Friend MustInherit Partial Class AtlasSocket
                     SendPingReply(dp)
                     Return
                 Case AtlasServerDataPackage.eAtlasServerMessage.Redirect
-                Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusRequest
-                    ServerDataPackageIn(mServerDP)
-                Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusReply
+                Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusRequest, AtlasServerDataPackage.eAtlasServerMessage.ServerStatusReply
                     ServerDataPackageIn(mServerDP)
 
                 Case Else

@@ -56,8 +56,8 @@ Class MainWindow
     Dim mUseMainPort = 80
     Dim mPingSync As New Object
     ''' <summary>
-    ''' Timeout keeps waiting while now is before this time. Each status change of mSingleSock or
-    ''' a build socket moves it 10 seconds ahead.
+    ''' Timeout keeps waiting while now is before this time. Each status change that SetStatus
+    ''' shows, of mSingleSock or a build socket, moves it 10 seconds ahead.
     ''' </summary>
     Dim mTimeoutSinceLastDP As DateTime = DateTime.Now
 
@@ -371,10 +371,8 @@ Class MainWindow
     End Sub
     Private Sub MultiUpdateComplete(ByVal Sender As CheckSocket, ByVal CloseNow As Boolean)
         RemoveHandler Sender.Complete, AddressOf MultiUpdateComplete
-        Interlocked.Decrement(mNumCompletesRemaining)
-
         ' The second completion decides between launching and asking the user.
-        If mNumCompletesRemaining = 0 Then
+        If Interlocked.Decrement(mNumCompletesRemaining) = 0 Then
             ShowBetaOrLaunch()
         End If
     End Sub
@@ -756,7 +754,6 @@ Class MainWindow
     End Sub
     Private Sub mSingleSock_StatusChanged() Handles mSingleSock.StatusChanged
         SetStatus(mSingleSock)
-        mTimeoutSinceLastDP = DateTime.Now.AddSeconds(10)
     End Sub
 
     Private mCurrentProgs As New Dictionary(Of CheckSocket, ctrlProgressStatus)
@@ -773,11 +770,11 @@ Class MainWindow
     ''' one progress row, which is removed and unhooked on completion.
     ''' </summary>
     Private Sub SetStatus(ByVal aSock As CheckSocket)
-        mTimeoutSinceLastDP = DateTime.Now.AddSeconds(10)
         If Not Me.Dispatcher.CheckAccess Then
             Me.Dispatcher.BeginInvoke(New delSetStatus(AddressOf SetStatus), aSock)
             Exit Sub
         End If
+        mTimeoutSinceLastDP = DateTime.Now.AddSeconds(10)
 
         Dim aProgress As ctrlProgressStatus = Nothing
         If aSock.mStatus = CheckSocket.eStatus.eFailedConnect AndAlso Not IsLauncher() Then
