@@ -57,7 +57,7 @@ Public Class AtlasDataPackage
                 mType = bufferreader.ReadByte()
                 mSubType = bufferreader.ReadByte()
                 Dim size As Integer = bufferreader.ReadUInt16()
-                If size = 65535 Then
+                If size = UInt16.MaxValue Then
                     ' Have extended
                     size = bufferreader.ReadInt32()
                 End If
@@ -90,11 +90,11 @@ Public Class AtlasDataPackage
                         ' 65535 marks the extended size, so a payload of exactly 65535 bytes also
                         ' uses it. Example: 70000 bytes gives FF FF, then 70000 as Int32, an
                         ' 8-byte header.
-                        If data.Length < 65535 Then
+                        If data.Length < UInt16.MaxValue Then
                             binarywriter.Write(CType(data.Length, UInt16))
                         Else
-                            binarywriter.Write(CType(65535, UInt16))
-                            binarywriter.Write(CType(data.Length, Int32))
+                            binarywriter.Write(UInt16.MaxValue)
+                            binarywriter.Write(data.Length)
                         End If
                     End If
 

@@ -219,7 +219,7 @@ Friend MustInherit Partial Class AtlasSocket
             RequestNext()
         End Sub
         Private Sub RequestNext()
-            Dim dp As New AtlasDataPackage(254, eMsgType.eStreamReply)
+            Dim dp As New AtlasDataPackage(SpecialMainType, eMsgType.eStreamReply)
             Using ms As New MemoryStream()
                 Using bw As New BinaryWriter(ms)
                     bw.Write(ID.ToByteArray())
