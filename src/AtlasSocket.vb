@@ -82,7 +82,7 @@ Friend MustInherit Partial Class AtlasSocket
         AddHandler ar.Completed, AddressOf reader_Completed
 
         If mBufferOffset = mDataBuffer.Length AndAlso mDataBuffer.Length < mDesiredReadAmount Then
-            Array.Resize(mDataBuffer, CInt(Math.Min(CLng(mDataBuffer.Length) * 2, CLng(mDesiredReadAmount))))
+            Array.Resize(mDataBuffer, CInt(Math.Min(CLng(mDataBuffer.Length) * 2, mDesiredReadAmount)))
         End If
         ar.SetBuffer(mDataBuffer, mBufferOffset, mDataBuffer.Length - mBufferOffset)
         Try
@@ -344,7 +344,7 @@ Friend MustInherit Partial Class AtlasSocket
 
                         If dp.data IsNot Nothing AndAlso dp.data.Length > 0 Then
                             bw.Write(dp.data)
-                            mBytesSent = CInt(mBytesSent + dp.data.Length)
+                            mBytesSent += dp.data.Length
                             Interlocked.Add(AllSocketBytesOut, dp.data.Length)
                         End If
                         mSentPackageCount += 1
@@ -433,7 +433,7 @@ Friend MustInherit Partial Class AtlasSocket
             SyncLock mSendSync
                 If mSendQueue.Count > 0 Then
                     If mSock.Connected Then
-                        Thread.Sleep(TimeSpan.FromMilliseconds(500.0 / 1000.0))
+                        Thread.Sleep(TimeSpan.FromMilliseconds(0.5))
                         Me.DoASend(mSendQueue.Dequeue())
                     Else
                         mSendIsOut = False

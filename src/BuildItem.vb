@@ -10,7 +10,7 @@ Public Class BuildItem
         ''' <summary>
         ''' Sorts newest first. Equal versions return 0, so List.Sort may leave them in any order.
         ''' </summary>
-        Public Function Compare(x As BuildItem, y As BuildItem) As Integer Implements System.Collections.Generic.IComparer(Of TMainLauncher.BuildItem).Compare
+        Public Function Compare(x As BuildItem, y As BuildItem) As Integer Implements IComparer(Of BuildItem).Compare
             If x.aVersion > y.aVersion Then Return -1
             If y.aVersion > x.aVersion Then Return 1
             Return 0

@@ -28,7 +28,7 @@ Public Class ProgramVersion
     Public Sub New(aFilePath As String)
         Dim fvI As FileVersionInfo = FileVersionInfo.GetVersionInfo(aFilePath)
         Dim full As String = If(fvI.FileVersion, "")
-        Dim vers() As String = full.Split(New Char() {CChar(".")})
+        Dim vers() As String = full.Split("."c)
         If vers.Count = 4 Then
             Try
                 Major = CLng(vers(0))
@@ -128,7 +128,7 @@ Public Class ProgramVersion
         MinorRevision = reader.ReadInt64
     End Sub
     Public Overrides Function ToString() As String
-        Return CStr(Major) & "." & CStr(Minor) & "." & CStr(Revision) & "." & CStr(MinorRevision)
+        Return Major & "." & Minor & "." & Revision & "." & MinorRevision
     End Function
     ''' <summary>
     ''' Also true after a failed file-version parse in the path constructor.
