@@ -457,7 +457,6 @@ Friend MustInherit Partial Class AtlasSocket
             Try
                 mSock.NoDelay = True
             Catch e As Exception
-                mSock = mSock
             End Try
         End If
 

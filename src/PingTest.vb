@@ -25,9 +25,6 @@ Friend Class PingTest
             Case BasicAtlasSocket.ConnectedStatus.ConnectFailed
                 mCallB(False, mIP, mPort)
         End Select
-
-        If status = BasicAtlasSocket.ConnectedStatus.Connected Then
-        End If
     End Sub
 
     Protected Overrides Sub DataPackageIn(ByVal dp As AtlasDataPackage)
