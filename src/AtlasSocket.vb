@@ -284,19 +284,19 @@ Friend MustInherit Partial Class AtlasSocket
             Info.Bytes += dp.data.Length
         End If
         If dp.mType = AtlasDataPackage.eSpecialTypes.eAtlasServerMessage Then
-            Dim mServerDP As New AtlasServerDataPackage(CType(dp.mSubType, AtlasServerDataPackage.eAtlasServerMessage))
-            mServerDP.data = dp.data
+            Dim serverDP As New AtlasServerDataPackage(CType(dp.mSubType, AtlasServerDataPackage.eAtlasServerMessage))
+            serverDP.data = dp.data
 
-            Select Case mServerDP.ServerMessageType
+            Select Case serverDP.ServerMessageType
                 Case AtlasServerDataPackage.eAtlasServerMessage.PingRequest
                     SendPingReply(dp)
                     Return
                 Case AtlasServerDataPackage.eAtlasServerMessage.Redirect
                 Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusRequest, AtlasServerDataPackage.eAtlasServerMessage.ServerStatusReply
-                    ServerDataPackageIn(mServerDP)
+                    ServerDataPackageIn(serverDP)
 
                 Case Else
-                    ServerDataPackageIn(mServerDP)
+                    ServerDataPackageIn(serverDP)
                     Return
             End Select
         ElseIf dp.mType = AtlasSocket.SpecialMainType Then

@@ -904,9 +904,9 @@ Class MainWindow
             Dim aDirPath As String = ""
             GetMax(aMax, aDirPath, progTC16LIVE)
             Using aBS As New MemoryStream
-                Using aBR = New BinaryWriter(aBS)
-                    aBR.Write(aMax.toBytes)
-                    aBR.Write(IsBeta)
+                Using aBW = New BinaryWriter(aBS)
+                    aBW.Write(aMax.toBytes)
+                    aBW.Write(IsBeta)
                     My.Computer.FileSystem.WriteAllBytes(aSettingsPath, aBS.ToArray, False)
                 End Using
             End Using
