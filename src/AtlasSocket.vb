@@ -292,9 +292,6 @@ Friend MustInherit Partial Class AtlasSocket
                     SendPingReply(dp)
                     Return
                 Case AtlasServerDataPackage.eAtlasServerMessage.Redirect
-                Case AtlasServerDataPackage.eAtlasServerMessage.ServerStatusRequest, AtlasServerDataPackage.eAtlasServerMessage.ServerStatusReply
-                    ServerDataPackageIn(serverDP)
-
                 Case Else
                     ServerDataPackageIn(serverDP)
                     Return
